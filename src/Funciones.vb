@@ -48,10 +48,10 @@ Public Class Funciones
                 Case 3, 20
                     Return Format(VbValue)
                 Case 7
-                    If VbValue = 0 Then
+                    If VbValue = Date.MinValue Then
                         Return ""
                     End If
-                    Return Format(VbValue, "dd\/mm\/yyyy")
+                    Return Format(VbValue, "dd\/MM\/yyyy")
                 Case 11
                     ' Booleans are stored as S or N, and Sql2Vb maps them back.
                     Return IIf(VbValue, "S", "N")
@@ -222,6 +222,7 @@ Public Class Funciones
             ' SmtpServer is shared by the whole process, so it is set right before each Send.
             System.Web.Mail.SmtpMail.SmtpServer = TSMTP
             System.Web.Mail.SmtpMail.Send(objMail)
+            Return True
         Catch Ex As Exception
             ' Errors go only to the console; unlike the other methods, no message box is shown.
             Console.WriteLine(Ex.Message)
@@ -272,7 +273,7 @@ Public Class Funciones
         Return strStringBuilder.ToString
     End Function
     Public Shared Function FormatoFecha(ByVal dFecha As Date) As String
-
+        Return FormatoFecha(Format(dFecha, "yyyy-MM-dd"))
     End Function
     ''' <summary>
     ''' Escapes &amp; as &amp;amp; and swaps table characters for their replacement text. When Largo
