@@ -53,7 +53,8 @@ Module Program
                     End Select
                     datos = Leer(tipo)
                 Loop
-            Catch ex As IOException
+            Catch ex As Exception
+                Console.WriteLine(ex.Message)
             Finally
                 If Pg IsNot Nothing Then Pg.Dispose()
                 Cliente.Close()
