@@ -25,17 +25,22 @@ Public Class LanreVanTests
         Return doc
     End Function
 
+    ' The Adicional block and the header fields that the procedure's row fills.
+    Private Shared Sub Completado(ByVal d As XmlNode)
+        Assert.Equal(6, d.SelectNodes("Adicional/NodosA/*").Count)
+        Assert.Equal("15/03/2026", d.SelectSingleNode("Adicional/NodosA/A1").InnerText)
+        Assert.Equal("CONTADO", d.SelectSingleNode("Encabezado/IdDoc/MntPagos/GlosaPagos").InnerText)
+        Assert.Equal("2026-03-15", d.SelectSingleNode("Encabezado/IdDoc/FchVenc").InnerText)
+        Assert.Equal("555", d.SelectSingleNode("Encabezado/Receptor/Contacto").InnerText)
+    End Sub
+
     <Fact>
     Public Sub CompletarXmlBoletaDeE11()
         Dim doc = Documento("Documento")
         Assert.True(Plugin("E11", 39, 101).CompletarXmlPE(doc))
         Dim d = doc.SelectSingleNode("/DTE/Documento")
-        Assert.Equal("15/03/2026", d.SelectSingleNode("Adicional/NodosA/A1").InnerText)
+        Completado(d)
         Assert.Equal("RM-1", d.SelectSingleNode("Adicional/NodosA/A2").InnerText)
-        Assert.Equal(6, d.SelectNodes("Adicional/NodosA/*").Count)
-        Assert.Equal("CONTADO", d.SelectSingleNode("Encabezado/IdDoc/MntPagos/GlosaPagos").InnerText)
-        Assert.Equal("2026-03-15", d.SelectSingleNode("Encabezado/IdDoc/FchVenc").InnerText)
-        Assert.Equal("555", d.SelectSingleNode("Encabezado/Receptor/Contacto").InnerText)
         Assert.Equal("PRN1", d.SelectSingleNode("Referencia/Impresora").InnerText)
         Dim lineas = d.SelectNodes("Detalle")
         Assert.Equal("Caja - Lote: L1", lineas(0).SelectSingleNode("NmbItem").InnerText)
@@ -49,11 +54,8 @@ Public Class LanreVanTests
         Dim doc = Documento("Exportaciones")
         Assert.True(Plugin("X01", 110, 102).CompletarXmlPE(doc))
         Dim d = doc.SelectSingleNode("/DTE/Exportaciones")
-        Assert.Equal("15/03/2026", d.SelectSingleNode("Adicional/NodosA/A1").InnerText)
+        Completado(d)
         Assert.Equal("", d.SelectSingleNode("Adicional/NodosA/A2").InnerText)
-        Assert.Equal("CONTADO", d.SelectSingleNode("Encabezado/IdDoc/MntPagos/GlosaPagos").InnerText)
-        Assert.Equal("2026-03-15", d.SelectSingleNode("Encabezado/IdDoc/FchVenc").InnerText)
-        Assert.Equal("555", d.SelectSingleNode("Encabezado/Receptor/Contacto").InnerText)
         Assert.Equal("", d.SelectSingleNode("Referencia/Impresora").InnerText)
         Assert.Equal("Caja", d.SelectSingleNode("Detalle/NmbItem").InnerText)
     End Sub
