@@ -450,7 +450,7 @@ Public Class Funciones
         While ors.Read()
             If Sql2Vb(ors(0), 8) = "BD_SAPB1" Then
                 Resultado = UCase(Sql2Vb(ors(1), 8))
-                Return Resultado
+                Exit While
             End If
         End While
 
@@ -469,7 +469,8 @@ Public Class Funciones
         Dim Seguir As Boolean
         Dim i As Integer
         'Cargar los Caracteres Especiales
-        ReDim _ARRECaractEspeciales(2, 0)
+        ' An upper bound of -1 leaves the table with no entry until a row is read.
+        ReDim _ARRECaractEspeciales(2, -1)
         ssql.Remove(0, ssql.Length)
         OBD.Open(strconeccion)
         OBD.ClearParameter()
@@ -480,6 +481,8 @@ Public Class Funciones
         OBD.AddParameter("@Empresa", _Empresa)
         ors = OBD.ExecuteSql()
         If ors.Read() = False Then
+            ors.Close()
+            OBD.Close()
             Exit Sub
         Else
             Seguir = True
@@ -1186,6 +1189,7 @@ Public Class Funciones
             ' The reader returned for the insert is closed at once.
             Rs = OBD.ExecuteSql
             Rs.Close()
+            OBD.Close()
         Catch ex As Exception
             MessageBox.Show(ex.Message)
         End Try
@@ -1279,6 +1283,8 @@ Public Class Funciones
                 ValidarDocto = ValidarDocto & "### DOCUMENTO: " & tabla & "    NUMERO: " & NumeroDocto & "    CTACTE: " & Ctactecli
             End If
         Loop
+        ors.Close()
+        OBD.Close()
         ' Empty when no document matches; otherwise one "### DOCUMENTO:" entry per row, joined
         ' with no separator.
         Return ValidarDocto
@@ -1532,22 +1538,26 @@ Public Class Funciones
             NumeroDocto = ors("Correlativo") : NumeroNumero = ors("Numero")
 
             Select Case tabla
-                Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA"
+                Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA", "FACTURA RESERVA ELECTRONICA DE VENTA"
                     Flex_Dte = "Y" : tabla_enc = "Oinv"
-                Case "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "BOLETA DE VENTA"
+                Case "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "FACTURA RESERVA DE VENTA", "BOLETA DE VENTA"
                     Flex_Dte = "N" : tabla_enc = "Oinv"
                 Case "N.C. ELECTRONICA DE VENTA"
                     Flex_Dte = "Y" : tabla_enc = "ORIN"
                 Case "N.C. DE VENTA"
                     Flex_Dte = "N" : tabla_enc = "ORIN"
-                Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA"
+                Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA", "FACTURA RESERVA ELECTRONICA DE COMPRA"
                     Flex_Dte = "Y" : tabla_enc = "OPCH"
-                Case "FACTURA DE COMPRA", "N.D. DE COMPRA"
+                Case "FACTURA DE COMPRA", "N.D. DE COMPRA", "FACTURA RESERVA DE COMPRA"
                     Flex_Dte = "N" : tabla_enc = "OPCH"
                 Case "N.C. ELECTRONICA DE COMPRA"
                     Flex_Dte = "Y" : tabla_enc = "ORPC"
                 Case "N.C. DE COMPRA"
                     Flex_Dte = "N" : tabla_enc = "ORPC"
+                Case "GUIA DE DESPACHO ELECTRONICA DE VENTA"
+                    Flex_Dte = "Y" : tabla_enc = "ODLN"
+                Case "GUIA DE DESPACHO DE VENTA"
+                    Flex_Dte = "N" : tabla_enc = "ODLN"
             End Select
             Dim i1 As Integer
             For i1 = 1 To 20
@@ -1559,14 +1569,16 @@ Public Class Funciones
                 End If
             Next
             Select Case tabla
-                Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA", "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "BOLETA DE VENTA"
+                Case "FACTURA ELECTRONICA DE VENTA", "FACTURA EXENTA ELECTRONICA DE VENTA", "N.D. ELECTRONICA DE VENTA", "FACTURA DE VENTA", "FACTURA EXENTA DE VENTA", "N.D. DE VENTA", "FACTURA RESERVA ELECTRONICA DE VENTA", "FACTURA RESERVA DE VENTA", "BOLETA DE VENTA"
                     tabla_detalle = "inv1" : tabla_impto = "inv4"
                 Case "N.C. ELECTRONICA DE VENTA", "N.C. DE VENTA"
                     tabla_detalle = "RIN1" : tabla_impto = "RIN4"
-                Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA", "FACTURA DE COMPRA", "N.D. DE COMPRA"
+                Case "FACTURA ELECTRONICA DE COMPRA", "N.D. ELECTRONICA DE COMPRA", "FACTURA DE COMPRA", "N.D. DE COMPRA", "FACTURA RESERVA ELECTRONICA DE COMPRA", "FACTURA RESERVA DE COMPRA"
                     tabla_detalle = "PCH1" : tabla_impto = "PCH4"
                 Case "N.C. ELECTRONICA DE COMPRA", "N.C. DE COMPRA"
                     tabla_detalle = "RPC1" : tabla_impto = "RPC4"
+                Case "GUIA DE DESPACHO ELECTRONICA DE VENTA", "GUIA DE DESPACHO DE VENTA"
+                    tabla_detalle = "DLN1" : tabla_impto = "DLN4"
 
             End Select
             UpdateDoctoSAP_2(strconexion, tabla, TipoDocSubtype, NumeroDocto, Flex_Dte, tabla_enc, _BDSAPB1, tabla_detalle, tabla_impto, _Empresa, _TTipoOperacion)
@@ -1844,13 +1856,13 @@ Public Class Funciones
                     TblintePriceAfVAT_TD(i) = TblinteDocTotal
                 ' MONTO AFECTO is total minus VAT minus the exempt part. With no discount, total
                 ' 1390, vatsum 190 and exempt 200 give 1000. With a discount the exempt part used
-                ' is PriceAfVAT times DiscPrcnt / 100, so at 10% the same figures give 1390 - 190
-                ' - 20 = 1180.
+                ' is PriceAfVAT less DiscPrcnt percent, so at 10% total 1251, vatsum 171 and exempt
+                ' 200 give 1251 - 171 - 180 = 900.
                 Case "MONTO AFECTO"
                     If TblinteDiscPrcnt = 0 And PriceAfVAT <> 0 Then
                         TblintePriceAfVAT_TD(i) = CDbl(TblinteDocTotal) - CDbl(TblinteVatSum) - PriceAfVAT
                     Else
-                        TblintePriceAfVAT_TD(i) = CDbl(TblinteDocTotal) - CDbl(TblinteVatSum) - PriceAfVAT * (CDbl(TblinteDiscPrcnt) / 100)
+                        TblintePriceAfVAT_TD(i) = CDbl(TblinteDocTotal) - CDbl(TblinteVatSum) - PriceAfVAT * (1 - CDbl(TblinteDiscPrcnt) / 100)
                     End If
                 ' DESCUENTO stores the discount amount, with the percentage in the rate slot.
                 Case "DESCUENTO"
@@ -1860,12 +1872,12 @@ Public Class Funciones
                     'Recargo de Totales y Detalles
                     TblintePriceAfVAT_TD(i) = CStr(0)
                 ' MONTO EXENTO follows the same rule: the exempt total when there is no discount,
-                ' and PriceAfVAT times DiscPrcnt / 100 when there is one.
+                ' and PriceAfVAT less DiscPrcnt percent when there is one.
                 Case "MONTO EXENTO"
                     If TblinteDiscPrcnt = 0 And PriceAfVAT <> 0 Then
                         TblintePriceAfVAT_TD(i) = PriceAfVAT
                     Else
-                        TblintePriceAfVAT_TD(i) = PriceAfVAT * (CDbl(TblinteDiscPrcnt) / 100)
+                        TblintePriceAfVAT_TD(i) = PriceAfVAT * (1 - CDbl(TblinteDiscPrcnt) / 100)
                     End If
             End Select
 

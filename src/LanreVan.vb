@@ -295,6 +295,8 @@ Public Class LanreVan
             Return xmldte
         Catch ex As Exception
             Throw ex
+        Finally
+            If wSqlCn IsNot Nothing Then wSqlCn.Close()
         End Try
 
 
@@ -407,7 +409,7 @@ Public Class LanreVan
             If Not NodeRes Is Nothing Then
                 NodeRes.InnerText = Funciones.Sql2Vb(value, 8)
 
-                If NodeRes Is "" Then
+                If NodeRes.InnerText = "" Then
                     Return True
                 End If
                 Return False

@@ -37,7 +37,8 @@ Public Class LanreVanTests
     <Fact>
     Public Sub CompletarXmlBoletaDeE11()
         Dim doc = Documento("Documento")
-        Assert.True(Plugin("E11", 39, 101).CompletarXmlPE(doc))
+        Dim p = Plugin("E11", 39, 101)
+        Assert.True(p.CompletarXmlPE(doc))
         Dim d = doc.SelectSingleNode("/DTE/Documento")
         Completado(d)
         Assert.Equal("RM-1", d.SelectSingleNode("Adicional/NodosA/A2").InnerText)
@@ -47,6 +48,12 @@ Public Class LanreVanTests
         Assert.Equal("Flete - Lote: ", lineas(1).SelectSingleNode("NmbItem").InnerText)
         Assert.Equal("1191", lineas(0).SelectSingleNode("PrcItem").InnerText)
         Assert.Equal("2381", lineas(0).SelectSingleNode("MontoItem").InnerText)
+        ' Each call gives back the connections that it opens, but for the plug-in's own, which the
+        ' next call replaces; a pool of three is then enough for any number of calls.
+        p.StringSqlConnection = Bd.Conexion & ";Max Pool Size=3;Connect Timeout=2"
+        For llamada = 1 To 2
+            Assert.True(p.CompletarXmlPE(Documento("Documento")))
+        Next
     End Sub
 
     <Fact>
