@@ -30,29 +30,29 @@ Public Class Funciones
         Try
             If (VbType = 0) Then
                 Select Case VarType(VbValue)
-                    Case 0 : VbType = 8
-                    Case 17 : VbType = 3
-                    Case 4, 6, 14 : VbType = 5
+                    Case VariantType.Empty : VbType = VariantType.String
+                    Case VariantType.Byte : VbType = VariantType.Integer
+                    Case VariantType.Single, VariantType.Currency, VariantType.Decimal : VbType = VariantType.Double
                     Case Else : VbType = VarType(VbValue)
                 End Select
             End If
             Select Case VbType
-                Case 8
+                Case VariantType.String
                     ' Single quotes are doubled, so it's becomes it''s. No surrounding quotes are
                     ' added.
                     Return Replace(VbValue, "'", "''")
-                Case 5
+                Case VariantType.Double
                     ' Format follows the current culture, so a comma decimal mark is turned into a
                     ' dot: 3,75 becomes 3.75.
                     Return Replace(Format(VbValue), ",", ".")
-                Case 3, 20
+                Case VariantType.Integer, VariantType.Long
                     Return Format(VbValue)
-                Case 7
+                Case VariantType.Date
                     If VbValue = Date.MinValue Then
                         Return ""
                     End If
                     Return Format(VbValue, "dd\/MM\/yyyy")
-                Case 11
+                Case VariantType.Boolean
                     ' Booleans are stored as S or N, and Sql2Vb maps them back.
                     Return IIf(VbValue, "S", "N")
                 Case Else
@@ -72,12 +72,12 @@ Public Class Funciones
     Public Shared Function Sql2Vb(ByVal SqlValue As Object, ByVal VbType As Integer)
         Try
             Select Case VbType
-                Case 8
+                Case VariantType.String
                     If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = ""
                     End If
                     Return SqlValue
-                Case 5
+                Case VariantType.Double
                     '  VT_NUMBER
                     If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = 0.0
@@ -89,7 +89,7 @@ Public Class Funciones
                         SqlValue = Replace(SqlValue, ",", ".")
                     End If
                     Return Val(SqlValue)
-                Case 3, 20
+                Case VariantType.Integer, VariantType.Long
                     If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = 0.0
                     End If
@@ -98,7 +98,7 @@ Public Class Funciones
                     End If
                     ' CLng rounds halves to even: 2.5 gives 2 and 3.5 gives 4.
                     Return CLng(Val(SqlValue))
-                Case 7
+                Case VariantType.Date
                     '  VT_DATE
                     If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = "01-01-1900"
@@ -109,7 +109,7 @@ Public Class Funciones
                         SqlValue = "01-01-1900"
                     End If
                     Return SqlValue
-                Case 11
+                Case VariantType.Boolean
                     '  VT_BIT
                     If VarType(SqlValue) = VariantType.Null Then
                         SqlValue = ""
@@ -448,8 +448,8 @@ Public Class Funciones
         ors = OBD.ExecuteSql()
 
         While ors.Read()
-            If Sql2Vb(ors(0), 8) = "BD_SAPB1" Then
-                Resultado = UCase(Sql2Vb(ors(1), 8))
+            If Sql2Vb(ors(0), VariantType.String) = "BD_SAPB1" Then
+                Resultado = UCase(Sql2Vb(ors(1), VariantType.String))
                 Exit While
             End If
         End While
@@ -1928,7 +1928,7 @@ Public Class Funciones
         ors = OBD.ExecuteSql()
 
         If ors.Read() Then
-            Resultado = Sql2Vb(ors("texto1"), 11)
+            Resultado = Sql2Vb(ors("texto1"), VariantType.Boolean)
         Else
             Resultado = False
         End If

@@ -379,7 +379,7 @@ Public Class LanreVan
                 SqlDr = oSql.ExecuteSql
 
                 If SqlDr.Read Then
-                    value = Funciones.Sql2Vb(SqlDr(0), 8)
+                    value = Funciones.Sql2Vb(SqlDr(0), VariantType.String)
                     SqlDr.Close()
                     If Trim(value) = "" Then
                         oSql.Close()
@@ -407,7 +407,7 @@ Public Class LanreVan
                 NodeRes = NodeERP.SelectSingleNode(Right(KeyXml, Len(KeyXml) - 26))
             End If
             If Not NodeRes Is Nothing Then
-                NodeRes.InnerText = Funciones.Sql2Vb(value, 8)
+                NodeRes.InnerText = Funciones.Sql2Vb(value, VariantType.String)
 
                 If NodeRes.InnerText = "" Then
                     Return True
