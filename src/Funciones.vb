@@ -302,7 +302,7 @@ Public Class Funciones
 
         '--------Dividir la cadena en Substrings si tiene caracteres especiales-----------
         FinCE = 0
-        CadenaAux = Str.ToString
+        CadenaAux = Str
         FinCE = CadenaAux.IndexOf("&")
         i = 0
         If FinCE = -1 Then
@@ -1604,7 +1604,7 @@ Public Class Funciones
         ' connection. A SqlConnection runs no second command while a reader is open on it unless
         ' multiple active result sets are enabled.
         OBD.Open(strconexion)
-        OBD.tSql = ssqlupdate.ToString
+        OBD.tSql = ssqlupdate
         OBD.AddParameter("@docSubtype", docSubtype)
         OBD.AddParameter("@docnum", docnum)
         OBD.AddParameter("@U_Flex_Dte", Flex_Dte)
@@ -1626,7 +1626,7 @@ Public Class Funciones
 
         OBD.ClearParameter()
         OBD.Open(strconexion)
-        OBD.tSql = ssqlupdate.ToString
+        OBD.tSql = ssqlupdate
         OBD.AddParameter("@docSubtype", docSubtype)
         OBD.AddParameter("@docnum", docnum)
         OBD.AddParameter("@U_Flex_Dte", Flex_Dte)
@@ -1683,7 +1683,7 @@ Public Class Funciones
         ssql = Replace(ssql, "$tabla_enc$", _BDSAPB1 & ".dbo." & tabla_enc)
         ssql = Replace(ssql, "$tabla_detalle$", _BDSAPB1 & ".dbo." & tabla_detalle)
         OBD.ClearParameter()
-        OBD.tSql = ssql.ToString
+        OBD.tSql = ssql
         OBD.AddParameter("@docSubtype", docSubtype)
         OBD.AddParameter("@docnum", docnum)
         OBD.AddParameter("@U_Flex_Dte", Flex_Dte)
@@ -1716,7 +1716,7 @@ Public Class Funciones
         End If
 
         OBD.ClearParameter()
-        OBD.tSql = ssql.ToString
+        OBD.tSql = ssql
         OBD.AddParameter("@Empresa", _Empresa)
         BRes1 = OBD.ExecuteSql
         ' These are also twenty slots; more than twenty configuration rows raise in the loop
@@ -1800,7 +1800,7 @@ Public Class Funciones
         ssql = Replace(ssql, "$tabla_enc$", _BDSAPB1 & ".dbo." & tabla_enc)
         ssql = Replace(ssql, "$tabla_impto$", _BDSAPB1 & ".dbo." & tabla_impto)
         OBD.ClearParameter()
-        OBD.tSql = ssql.ToString
+        OBD.tSql = ssql
         OBD.AddParameter("@docnum", docnum)
         OBD.AddParameter("@docSubtype", docSubtype)
         BRes1 = OBD.ExecuteSql
@@ -1818,11 +1818,11 @@ Public Class Funciones
             If Not Encontro Then
 
                 ' Header totals repeat on every tax row, so they are read once from the first.
-                TblinteDocTotal = CStr(BRes1("DocTotal"))
-                TblinteDiscPrcnt = CStr(BRes1("DiscPrcnt"))
-                TblinteDiscSum = CStr(BRes1("DiscSum"))
-                TblinteTaxsum = CStr(BRes1("baseSum")) ' Inafecto
-                TblinteVatSum = CStr(BRes1("vatSum"))
+                TblinteDocTotal = BRes1("DocTotal")
+                TblinteDiscPrcnt = BRes1("DiscPrcnt")
+                TblinteDiscSum = BRes1("DiscSum")
+                TblinteTaxsum = BRes1("baseSum") ' Inafecto
+                TblinteVatSum = BRes1("vatSum")
                 Encontro = True
             End If
 
@@ -1831,12 +1831,12 @@ Public Class Funciones
             ' past UBound ends the search.
             Do While i <= UBound(TblStaCode_TD)
                 If TblStaCode_TD(i) = BRes1("staCode") Then
-                    TblinteLineTotal_TD(i) = CStr(BRes1("taxRate"))
+                    TblinteLineTotal_TD(i) = BRes1("taxRate")
                     ' TblintePriceAfVAT_TD is a String array, and + between a String and a number
                     ' adds them as numbers, so taxsum is summed per config row. For example, "0" +
                     ' 190 gives "190", then "190" + 50 gives "240". Two tax rows with the same
                     ' staCode add up, and the rate kept is the last one read.
-                    TblintePriceAfVAT_TD(i) = CStr(TblintePriceAfVAT_TD(i) + BRes1("taxsum"))
+                    TblintePriceAfVAT_TD(i) = TblintePriceAfVAT_TD(i) + BRes1("taxsum")
                     i = UBound(TblStaCode_TD) + 1
                 End If
                 i += 1
@@ -1870,7 +1870,7 @@ Public Class Funciones
                     TblinteLineTotal_TD(i) = TblinteDiscPrcnt
                 Case "RECARGO"
                     'Recargo de Totales y Detalles
-                    TblintePriceAfVAT_TD(i) = CStr(0)
+                    TblintePriceAfVAT_TD(i) = "0"
                 ' MONTO EXENTO follows the same rule: the exempt total when there is no discount,
                 ' and PriceAfVAT less DiscPrcnt percent when there is one.
                 Case "MONTO EXENTO"
@@ -1903,7 +1903,7 @@ Public Class Funciones
         ssqlupdate = ssqlupdate & " where docSubtype=@docSubtype and docnum=@docnum and coalesce(U_Flex_Dte,'N')=@U_Flex_Dte"
         ssqlupdate = Replace(ssqlupdate, "$tabla$", _BDSAPB1 & ".dbo." & tabla_enc)
         OBD.ClearParameter()
-        OBD.tSql = ssqlupdate.ToString
+        OBD.tSql = ssqlupdate
         OBD.AddParameter("@docSubtype", docSubtype)
         OBD.AddParameter("@docnum", docnum)
         OBD.AddParameter("@U_Flex_Dte", Flex_Dte)
