@@ -1410,11 +1410,11 @@ Public Class Funciones
                 End Select
                 Dim i1 As Integer
                 For i1 = 1 To 20
-                    Dim i2 As String
+                    Dim Columna As String
                     ' Builds U_FLEX_ENCV01 to U_FLEX_ENCV20: Right("0" & 7, 2) is "07", and
                     ' Right("0" & 12, 2) is "12".
-                    i2 = "U_FLEX_ENCV" & Right("0" & i1, 2)
-                    If ors(i2) <> "0" Then
+                    Columna = "U_FLEX_ENCV" & Right("0" & i1, 2)
+                    If ors(Columna) <> "0" Then
                         UpdateDoctoSAP_1(strconexion, tabla, TipoDocSubtype, NumeroDocto, Flex_Dte, tabla_enc, _BDSAPB1, _TTipoOperacion)
                         Encontrodocto = True
                         ' Setting i1 to 21 stops the loop, and Next then raises it to 22. Either
@@ -1561,9 +1561,9 @@ Public Class Funciones
             End Select
             Dim i1 As Integer
             For i1 = 1 To 20
-                Dim i2 As String
-                i2 = "U_FLEX_ENCV" & Right("0" & i1, 2)
-                If ors(i2) <> "0" Then
+                Dim Columna As String
+                Columna = "U_FLEX_ENCV" & Right("0" & i1, 2)
+                If ors(Columna) <> "0" Then
                     UpdateDoctoSAP_1TODO(strconexion, tabla, TipoDocSubtype, NumeroDocto, Flex_Dte, tabla_enc, _BDSAPB1, _TTipoOperacion)
                     i1 = 21
                 End If
@@ -1739,37 +1739,37 @@ Public Class Funciones
             i = i + 1
         Loop
         BRes1.Close()
-        Dim VatPrcnt_0 As Integer
+        Dim j As Integer
         Dim PriceAfVAT As Integer
 
         'Ahora sumamos y estimamos las lineas segun el tipo de codigo
-        VatPrcnt_0 = 1
+        j = 1
         i = 1
         Do While i <= 20
-            VatPrcnt_0 = 1
-            Do While VatPrcnt_0 <= 20
+            j = 1
+            Do While j <= 20
                 ' In Visual Basic a Nothing string equals "", so the <> "" test also skips the
                 ' unfilled slots of both tables. Only the first config row whose texto3 equals the
-                ' tax code is used, and setting VatPrcnt_0 to 21 ends the search.
-                If TblTaxCode_enc(i) = TblStaCode_TD(VatPrcnt_0) And TblStaCode_TD(VatPrcnt_0) <> "" Then
-                    If TblName_TD(VatPrcnt_0) = "MONTO EXENTO" Then
-                        TblinteLineTotal_TD(VatPrcnt_0) = 0
+                ' tax code is used, and setting j to 21 ends the search.
+                If TblTaxCode_enc(i) = TblStaCode_TD(j) And TblStaCode_TD(j) <> "" Then
+                    If TblName_TD(j) = "MONTO EXENTO" Then
+                        TblinteLineTotal_TD(j) = 0
                         ' PriceAfVAT keeps the exempt total of the last exempt group matched, or 0
                         ' if there is none; MONTO AFECTO and MONTO EXENTO below read it. CInt
                         ' rounds halves to even and raises above the Integer range.
                         PriceAfVAT = CInt(TblLineTotal_enc(i))
-                        TblintePriceAfVAT_TD(VatPrcnt_0) = PriceAfVAT
+                        TblintePriceAfVAT_TD(j) = PriceAfVAT
                     Else
-                        If TblName_TD(VatPrcnt_0) = "MONTO IVA" Or TblName_TD(VatPrcnt_0) = "IVA RECUPERABLE" Then
+                        If TblName_TD(j) = "MONTO IVA" Or TblName_TD(j) = "IVA RECUPERABLE" Then
 
                         Else
-                            TblinteLineTotal_TD(VatPrcnt_0) = TblVatPrcnt_enc(i)
-                            TblintePriceAfVAT_TD(VatPrcnt_0) = TblVatSum_enc(i)
+                            TblinteLineTotal_TD(j) = TblVatPrcnt_enc(i)
+                            TblintePriceAfVAT_TD(j) = TblVatSum_enc(i)
                         End If
                     End If
-                    VatPrcnt_0 = 21
+                    j = 21
                 End If
-                VatPrcnt_0 += 1
+                j += 1
             Loop
             i += 1
         Loop
