@@ -1844,13 +1844,11 @@ Public Class Funciones
         Loop
         'Ahora con las observaciones, las que hay que validar
 
-        Dim Lin_11 As String
         'Me traslado a traer todos las Tabla del Detalle_D y pescar su @$
         For i = 1 To UBound(TblValue2_TD)
             'Validamos campo por campo 
-            Lin_11 = TblName_TD(i)
             ' Rows not named in this Select, such as MONTO IVA, keep the taxsum summed above.
-            Select Case Lin_11
+            Select Case TblName_TD(i)
                 Case "MONTO NETO"
                     ' MONTO NETO takes the document total as it stands.
                     TblintePriceAfVAT_TD(i) = TblinteDocTotal

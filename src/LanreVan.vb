@@ -308,9 +308,8 @@ Public Class LanreVan
     ''' this returns False.
     ''' </summary>
     Public Function CompletarXmlPE(ByRef XMLDOCUMENTO As System.Xml.XmlDocument) As Boolean Implements IServicesPE.CompletarXmlPE
-        Dim rxmldoc As XmlDocument
         Try
-            rxmldoc = AgregarReferencia(XMLDOCUMENTO)
+            AgregarReferencia(XMLDOCUMENTO)
             Return True
         Catch ex As Exception
             Return False
